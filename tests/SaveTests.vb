@@ -37,8 +37,7 @@ Public Class SaveTests
         oTransaction.ScaleReceiptData.ReceiptNo = "R00012345678"
         For Each L In {"5 A 4 1 4", "1 S 123 0.5 2.5", "3 X 9 1 1", "2 R 7 2 3.1", "4 N 8 1 0.99"}
             Dim F = L.Split(" "c)
-            oTransaction.TransactionLines.Add(New TransactionLine With {.RowNo = F(0), .ItemObject = New Item With {.ItmType = F(1), .ItmCode = F(2)},
-                .Qty = Decimal.Parse(F(3), Globalization.CultureInfo.InvariantCulture), .TotValueTI = Decimal.Parse(F(4), Globalization.CultureInfo.InvariantCulture)})
+            oTransaction.TransactionLines.Add(New TransactionLine With {.RowNo = F(0), .ItemObject = New Item With {.ItmType = F(1), .ItmCode = F(2)}, .Qty = Val(F(3)), .TotValueTI = Val(F(4))})
         Next
         Dim Err As New IO.StringWriter, StdErr = Console.Error
         Console.SetError(Err)
