@@ -36,7 +36,7 @@ Public Class PI
                         ' connection opened inside SaveToTable joins this scope, and leaving the
                         ' Using without Complete rolls its inserts back.
                         Using SQLTrans As New Transactions.TransactionScope(Transactions.TransactionScopeOption.RequiresNew, oTranOpt)
-                            HasError = Not (SaveToTable(oTransaction, CStr(oTransaction.ScaleReceiptData.ScaleSerial), oTransaction.ScaleReceiptData.ReceiptNo, oConStrObject.GetOLEDBConnectionString()))
+                            HasError = Not (SaveToTable(oTransaction, oTransaction.ScaleReceiptData.ScaleSerial.ToString("D3"), oTransaction.ScaleReceiptData.ReceiptNo.Right(10), oConStrObject.GetOLEDBConnectionString()))
                             If Not HasError Then
                                 SQLTrans.Complete()
                             End If

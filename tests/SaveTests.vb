@@ -54,8 +54,8 @@ Public Class SaveTests
         Assert.True(Save(Errors, Conn(Scoped, True, True), Conn(Plain, True, False), Conn(Disabled, False, False)), Errors)
         Dim Lines = {"0001|2026-12-15 12:30:45|0.5|2.5|@S123|||19", "0002|2026-12-15 12:30:45|2|3.1|@R7|||19",
             "0003|2026-12-15 12:30:45|1|0.99|@N8|||19", "0004|2026-12-15 12:30:45|1|4|@A4|||19"}
-        Assert.Equal(Lines.Select(Function(l) "7|R00012345678|" & l), Rows(Scoped))
-        Assert.Equal(Lines.Select(Function(l) "007|0012345678|" & l), Rows(Plain))
+        Assert.Equal(Lines.Select(Function(l) "007|0012345678|" & l), Rows(Scoped))
+        Assert.Equal(Rows(Scoped), Rows(Plain))
         Assert.Empty(Rows(Disabled))
     End Sub
 
