@@ -16,9 +16,7 @@ Imports TELLERIO_DAL
 Public Class PI
     Implements iDeli
 
-#Disable Warning BC532 ' This constraint is not well-defined because the following interface(s) require 'Object.Equals(Object)'.
     Implements iJ2BasePI, IIBSPI, iJ2BaseSettingsPI
-#Enable Warning BC532 ' This constraint is not well-defined because the following interface(s) require 'Object.Equals(Object)'.
 
     Public Function SaveTransaction(oTransaction As Transaction2) As Boolean Implements iDeli.SaveTransaction
         Dim HasErrors As Boolean = False
