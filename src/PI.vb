@@ -23,8 +23,8 @@ Public Class PI
         Try
             ' With no enabled connection string this throws, the handler below shows the message,
             ' and the call returns False.
-            If Settings.ConnectionStrings.Cast(Of BaseConnectionString).Where(Function(f) f.Enabled).ToList.Any Then
-                For Each oConStrObject In Settings.ConnectionStrings.Cast(Of BaseConnectionString).Where(Function(f) f.Enabled)
+            If Settings.ConnectionStrings.Where(Function(f) f.Enabled).Any Then
+                For Each oConStrObject In Settings.ConnectionStrings.Where(Function(f) f.Enabled)
                     Dim HasError As Boolean = False
                     If oConStrObject.SupportsTransactionScope Then
                         Dim oTranOpt As New Transactions.TransactionOptions With {.Timeout = Transactions.TransactionManager.MaximumTimeout, .IsolationLevel = Transactions.IsolationLevel.Serializable}
@@ -34,7 +34,7 @@ Public Class PI
                         ' connection opened inside SaveToTable joins this scope, and leaving the
                         ' Using without Complete rolls its inserts back.
                         Using SQLTrans As New Transactions.TransactionScope(Transactions.TransactionScopeOption.RequiresNew, oTranOpt)
-                            HasError = Not (SaveToTable(oTransaction, oTransaction.ScaleReceiptData.ScaleSerial.ToString("D3"), oTransaction.ScaleReceiptData.ReceiptNo.Right(10), oConStrObject.GetOLEDBConnectionString()))
+                            HasError = Not SaveToTable(oTransaction, oTransaction.ScaleReceiptData.ScaleSerial.ToString("D3"), oTransaction.ScaleReceiptData.ReceiptNo.Right(10), oConStrObject.GetOLEDBConnectionString())
                             If Not HasError Then
                                 SQLTrans.Complete()
                             End If
